@@ -15,8 +15,8 @@ Public Class ClsTosyo
     Dim sqlDR As SqlDataReader = Nothing
 
     'Access：コネクション、コマンド、データーリードの宣言
-    Private oConn As New OleDbConnection
-    Private oCommand As New OleDbCommand
+    Private oConn As OleDbConnection
+    Private oCommand As OleDbCommand
     Private oDataReader As OleDbDataReader
 
     Private objDB As New ClsDB
@@ -196,7 +196,7 @@ Public Class ClsTosyo
             If oCommand IsNot Nothing Then
                 oCommand.Dispose()
             End If
-            If oConn.State <> ConnectionState.Closed Then
+            If oConn IsNot Nothing AndAlso oConn.State <> ConnectionState.Closed Then
                 oConn.Close()
             End If
         Finally
