@@ -59,6 +59,16 @@ Public Class ServerTests
     End Sub
 
     <Fact>
+    Public Sub Ver6_NoOrphans_SucceedsWithoutDeleting()
+        Query("Sp_dbv60sql", NewTosyoTables & "INSERT INTO [Ｔ＿図書] VALUES (1, 'A1'); INSERT INTO [Ｔ＿図書詳細] VALUES (1)")
+        Dim row As String = Nothing
+        Run("RadioVer6", Function(m) DialogResult.OK, row)
+
+        Assert.Equal("Ｔ＿図書|0|0|成功", row)
+        Assert.Equal("1", Ids("Sp_dbv60sql", "Ｔ＿図書"))
+    End Sub
+
+    <Fact>
     Public Sub Ver5Sql_DeletedCountDiffers_FailsAndRestoreBringsBothDatabasesBack()
         Query("Sp_dbv50sql", NewTosyoTables & "INSERT INTO [Ｔ＿図書] VALUES (1, 'B1'), (2, 'B2'), (3, 'B2'), (4, 'B4'); INSERT INTO [Ｔ＿図書詳細] VALUES (1), (2)")
         Query("未返却図書sql", "DELETE FROM [Ｔ＿未返却図書]; INSERT INTO [Ｔ＿未返却図書] VALUES (1, 'B1')")
@@ -86,6 +96,22 @@ Public Class ServerTests
 
         Assert.Equal("Ｔ＿図書|1|2|失敗", row)
         Assert.StartsWith("メッセージテーブル更新処理エラー:バックアップファイルが見つかりません。", shown.Last())
+        Assert.Equal("1", Ids("Sp_dbv50sql", "Ｔ＿図書"))
+    End Sub
+
+    <Fact>
+    Public Sub Restore_BackupOfOtherDatabases_RestoresNothing()
+        Query("Sp_dbv50sql", NewTosyoTables & "INSERT INTO [Ｔ＿図書] VALUES (1, 'B1'), (2, 'B2')")
+        Dim backup As New ClsDBBackUp
+        Assert.True(backup.DB_BKUP("Sp_dbv60sql", "v60.Bak") AndAlso backup.DB_BKUP("未返却図書60sql", "v60.Bak"))
+        Query("Sp_dbv50sql", "DELETE FROM [Ｔ＿図書] WHERE ID = 2")
+        Using f As New FrmMain, answerer As New MsgBoxAnswerer(Function(m) DialogResult.OK)
+            f.Show()
+            Dim rs As New ClsRestore With {.ParentForm = f}
+
+            Assert.False(rs.Restore(Path.Combine("C:\Backup", "v60.Bak"), "Sp_dbv50sql", "未返却図書sql"))
+            Assert.Equal({":復元元と復元先のデータベースが異なります。正しいbakファイルを選択してください。"}, answerer.Shown)
+        End Using
         Assert.Equal("1", Ids("Sp_dbv50sql", "Ｔ＿図書"))
     End Sub
 
