@@ -70,8 +70,10 @@ Public Class Instance
         Return Path.Combine(Folder, db & ".mdf")
     End Function
 
-    Public Function LogFile(ByVal db As String) As String
-        Return Path.Combine(Folder, db & "_log.ldf")
+    ''' <summary>The database's files as logical name and path, the data file first.</summary>
+    Public Function Files(ByVal db As String) As KeyValuePair(Of String, String)()
+        Return {New KeyValuePair(Of String, String)(db, DataFile(db)),
+                New KeyValuePair(Of String, String)(db & "_log", Path.Combine(Folder, db & "_log.ldf"))}
     End Function
 
     ''' <summary>The databases, master and one a data file, with their ids.</summary>

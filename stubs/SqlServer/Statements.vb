@@ -99,8 +99,11 @@ Public Module Statements
         Dim dbs As Dictionary(Of String, Integer) = inst.Databases()
         For Each db In dbs
             Exec(cn, "INSERT INTO sys.sysdatabases VALUES (@p0, @p1)", db.Value, db.Key)
-            If db.Value <> 1 Then Exec(cn, "INSERT INTO sys.master_files VALUES (@p0, 1, 0, @p1, @p2), (@p0, 2, 1, @p3, @p4)",
-                                       db.Value, db.Key, inst.DataFile(db.Key), db.Key & "_log", inst.LogFile(db.Key))
+            If db.Value = 1 Then Continue For
+            Dim files As KeyValuePair(Of String, String)() = inst.Files(db.Key)
+            For i As Integer = 0 To files.Length - 1
+                Exec(cn, "INSERT INTO sys.master_files VALUES (@p0, @p1, @p2, @p3, @p4)", db.Value, i + 1, i, files(i).Key, files(i).Value)
+            Next
         Next
         SyncLock Sessions
             For Each o In Sessions.Where(Function(x) x.Inst Is inst)
@@ -128,9 +131,10 @@ Public Module Statements
     ''' <summary>Adds a set to the backup file (INIT: starts the file anew).</summary>
     Private Sub Backup(ByVal inst As Instance, ByVal db As String, ByVal file As String, ByVal init As Boolean)
         Using bw As New BinaryWriter(New FileStream(file, If(init, FileMode.Create, FileMode.Append)))
+            Dim files As KeyValuePair(Of String, String)() = inst.Files(db)
             bw.Write(db)
-            bw.Write(2)
-            For Each f In {New KeyValuePair(Of String, String)(db, inst.DataFile(db)), New KeyValuePair(Of String, String)(db & "_log", inst.LogFile(db))}
+            bw.Write(files.Length)
+            For Each f In files
                 Dim content As Byte() = If(IO.File.Exists(f.Value), IO.File.ReadAllBytes(f.Value), New Byte() {})
                 bw.Write(f.Key)
                 bw.Write(content.Length)
