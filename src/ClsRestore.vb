@@ -65,6 +65,7 @@ Public Class ClsRestore
         ' server() reads the real server name into ServerName. Every later connection uses
         ' ServerName, not InstanceName.
         If server(InstanceName, DBName) = False Then
+            DBClose()
             Restore = False
             Exit Function
         End If
@@ -75,6 +76,7 @@ Public Class ClsRestore
         If dbv60_Restore(DBName) = False Then
             'マウスポインターを元の形に戻す
             Cursor.Current = Cursors.Arrow
+            DBClose()
             Restore = False
             Exit Function
         End If
@@ -82,6 +84,7 @@ Public Class ClsRestore
         If Mihenkyaku_Restore(MihenkyakuDBName) = False Then
             'マウスポインターを元の形に戻す
             Cursor.Current = Cursors.Arrow
+            DBClose()
             Restore = False
             Exit Function
         End If
@@ -233,7 +236,7 @@ Public Class ClsRestore
             Kill_User(SqlCn, DBName)
 
             ' With this set, server errors arrive as InfoMessage events instead of exceptions, so
-            ' progress keeps flowing. The handler raises them itself when Class > 10.
+            ' progress keeps flowing. The handler turns it off again when Class > 10.
             SqlCn.FireInfoMessageEventOnUserErrors = True
 
             ' The handler must be attached before ExecuteNonQuery, or the progress messages are
@@ -252,6 +255,8 @@ Public Class ClsRestore
                 .ExecuteNonQuery()
 
             End With
+            ' The connection swallows the handler's exception, so its error shows here.
+            If Not SqlCn.FireInfoMessageEventOnUserErrors Then bLogFlg = False
 
         Catch ex As Exception
             MessageBox.Show(DBName & "の復元処理に失敗しました。" & vbCrLf & ex.Message & "ClsRestore:CmdRestore", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)

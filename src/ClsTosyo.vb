@@ -120,10 +120,8 @@ Public Class ClsTosyo
                 GabageSQL = ""
                 If DbName = "Sp_dbv50.mdb" Then
                     GabageSQL += " delete * FROM [Ｔ＿図書] "
-                    ' Rows are deleted by 登録番号 while orphans are found by ID. A non-orphan that
-                    ' shares a 登録番号 with an orphan is deleted too, so the counts can differ.
-                    GabageSQL += " where [Ｔ＿図書].登録番号 in  "
-                    GabageSQL += " (SELECT A.登録番号 "
+                    GabageSQL += " where [Ｔ＿図書].ID in  "
+                    GabageSQL += " (SELECT A.ID "
                     GabageSQL += "  FROM [Ｔ＿図書] as A "
                     GabageSQL += "  left join [Ｔ＿図書詳細] as B "
                     GabageSQL += "  on (A.ID = B.ID)"
@@ -131,8 +129,8 @@ Public Class ClsTosyo
                 Else
                     GabageSQL = GabageSQL & "USE [" & Replace(DbName, "]", "]]") & "] "
                     GabageSQL += " delete FROM [dbo].[Ｔ＿図書] "
-                    GabageSQL += " where [dbo].[Ｔ＿図書].登録番号 in  "
-                    GabageSQL += " (SELECT A.登録番号 "
+                    GabageSQL += " where [dbo].[Ｔ＿図書].ID in  "
+                    GabageSQL += " (SELECT A.ID "
                     GabageSQL += "  FROM [dbo].[Ｔ＿図書] as A "
                     GabageSQL += "  left outer join [Ｔ＿図書詳細] as B "
                     GabageSQL += "  on (A.ID = B.ID)"

@@ -153,6 +153,7 @@ Public Class ProgressBarControl
         ' This waits for the first Activated event, so m_statusForm exists once Show returns. If
         ' the dialog never activates, this call never returns.
         startEvent.WaitOne()
+        startEvent.Close()
     End Sub
 
 
@@ -179,7 +180,7 @@ Public Class ProgressBarControl
 
             m_statusForm.ProgressBar.Minimum = _minimum
             m_statusForm.ProgressBar.Maximum = _maximum
-            m_statusForm.ProgressBar.Value = _value
+            m_statusForm.ProgressBar.Value = Math.Max(_minimum, m_ValuePercent)
 
             If ownerForm IsNot Nothing Then
                 m_statusForm.StartPosition = System.Windows.Forms.FormStartPosition.Manual
@@ -224,7 +225,10 @@ Public Class ProgressBarControl
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        m_statusForm.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf m_statusForm.Dispose))
+        ' Before Show, or after Close, no dialog is left to dispose.
+        If m_statusForm IsNot Nothing AndAlso m_statusForm.IsHandleCreated Then
+            m_statusForm.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf m_statusForm.Dispose))
+        End If
 
     End Sub
 

@@ -46,7 +46,8 @@ Public Class ServerTests
 
     <Fact>
     Public Sub Ver6_BacksUpBothIntoOneFileAndDeletesExactlyTheOrphans()
-        Query("Sp_dbv60sql", NewTosyoTables & "INSERT INTO [Ｔ＿図書] VALUES (1, 'A1'), (2, 'A2'), (3, 'A3'), (4, 'A4'); INSERT INTO [Ｔ＿図書詳細] VALUES (1), (3)")
+        ' Kept row 3 shares its 登録番号 with orphan 2.
+        Query("Sp_dbv60sql", NewTosyoTables & "INSERT INTO [Ｔ＿図書] VALUES (1, 'A1'), (2, 'A2'), (3, 'A2'), (4, 'A4'); INSERT INTO [Ｔ＿図書詳細] VALUES (1), (3)")
         Dim row As String = Nothing
         Dim shown = Run("RadioVer6", Function(m) DialogResult.OK, row)
 
@@ -70,7 +71,8 @@ Public Class ServerTests
 
     <Fact>
     Public Sub Ver5Sql_DeletedCountDiffers_FailsAndRestoreBringsBothDatabasesBack()
-        Query("Sp_dbv50sql", NewTosyoTables & "INSERT INTO [Ｔ＿図書] VALUES (1, 'B1'), (2, 'B2'), (3, 'B2'), (4, 'B4'); INSERT INTO [Ｔ＿図書詳細] VALUES (1), (2)")
+        ' The orphan without an ID is counted but not deleted.
+        Query("Sp_dbv50sql", NewTosyoTables & "INSERT INTO [Ｔ＿図書] VALUES (1, 'B1'), (2, 'B2'), (3, 'B3'), (NULL, 'B4'); INSERT INTO [Ｔ＿図書詳細] VALUES (1), (2)")
         Query("未返却図書sql", "DELETE FROM [Ｔ＿未返却図書]; INSERT INTO [Ｔ＿未返却図書] VALUES (1, 'B1')")
         Dim row As String = Nothing
         Dim shown = Run("RadioVer5SQL", Function(m)
@@ -79,31 +81,33 @@ Public Class ServerTests
                                             Return DialogResult.OK
                                         End Function, row)
 
-        Assert.Equal("Ｔ＿図書|2|3|失敗", row)
+        Assert.Equal("Ｔ＿図書|2|1|失敗", row)
         Assert.Equal("復元:データ復元が完了しました。エラーログを確認し問題解決後に再度実行してください。", shown.Last())
-        Assert.Equal("1,2,3,4", Ids("Sp_dbv50sql", "Ｔ＿図書"))
+        Assert.Equal("1,2,3", Ids("Sp_dbv50sql", "Ｔ＿図書"))
         Assert.Equal("1", Ids("未返却図書sql", "Ｔ＿未返却図書"))
     End Sub
 
     <Fact>
     Public Sub Ver5Sql_MissingBackupFile_RestoresNothing()
-        Query("Sp_dbv50sql", NewTosyoTables & "INSERT INTO [Ｔ＿図書] VALUES (1, 'B1'), (2, 'B2'), (3, 'B2'); INSERT INTO [Ｔ＿図書詳細] VALUES (1), (2)")
+        Query("Sp_dbv50sql", NewTosyoTables & "INSERT INTO [Ｔ＿図書] VALUES (1, 'B1'), (2, 'B2'), (NULL, 'B3'); INSERT INTO [Ｔ＿図書詳細] VALUES (1)")
         Dim row As String = Nothing
         Dim shown = Run("RadioVer5SQL", Function(m)
                                             If m.StartsWith("確認:") Then Directory.Delete("C:\Backup", True)
                                             Return DialogResult.OK
                                         End Function, row)
 
-        Assert.Equal("Ｔ＿図書|1|2|失敗", row)
+        Assert.Equal("Ｔ＿図書|2|1|失敗", row)
         Assert.StartsWith("メッセージテーブル更新処理エラー:バックアップファイルが見つかりません。", shown.Last())
         Assert.Equal("1", Ids("Sp_dbv50sql", "Ｔ＿図書"))
     End Sub
 
     <Fact>
-    Public Sub Restore_BackupOfOtherDatabases_RestoresNothing()
+    Public Sub Restore_WrongBackup_RestoresNothingAndReportsFailure()
         Query("Sp_dbv50sql", NewTosyoTables & "INSERT INTO [Ｔ＿図書] VALUES (1, 'B1'), (2, 'B2')")
         Dim backup As New ClsDBBackUp
         Assert.True(backup.DB_BKUP("Sp_dbv60sql", "v60.Bak") AndAlso backup.DB_BKUP("未返却図書60sql", "v60.Bak"))
+        ' Set 1, which the library database is restored from, holds the unreturned-books database.
+        Assert.True(backup.DB_BKUP("未返却図書sql", "reversed.Bak") AndAlso backup.DB_BKUP("Sp_dbv50sql", "reversed.Bak"))
         Query("Sp_dbv50sql", "DELETE FROM [Ｔ＿図書] WHERE ID = 2")
         Using f As New FrmMain, answerer As New MsgBoxAnswerer(Function(m) DialogResult.OK)
             f.Show()
@@ -111,6 +115,9 @@ Public Class ServerTests
 
             Assert.False(rs.Restore(Path.Combine("C:\Backup", "v60.Bak"), "Sp_dbv50sql", "未返却図書sql"))
             Assert.Equal({":復元元と復元先のデータベースが異なります。正しいbakファイルを選択してください。"}, answerer.Shown)
+            rs = New ClsRestore With {.ParentForm = f}
+            Assert.False(rs.Restore(Path.Combine("C:\Backup", "reversed.Bak"), "Sp_dbv50sql", "未返却図書sql"))
+            Assert.StartsWith("エラー:System.Data.SqlClient.SqlError: Logical file '未返却図書sql' has no MOVE target.", answerer.Shown.Last())
         End Using
         Assert.Equal("1", Ids("Sp_dbv50sql", "Ｔ＿図書"))
     End Sub
