@@ -99,8 +99,6 @@ Public Class FrmMain
         ErrorLogPath = ""
 
 
-        objTosyoKekka = New ClsKekka
-
         Dim tsACTION As New ClsTosyo
         ' Only the library database name is passed to this update.
         objTosyoKekka = tsACTION.tosyoUpDate(tosyoDBName)
@@ -111,7 +109,7 @@ Public Class FrmMain
 
         ' Only the exact text "成功" counts as success; any other value, including an empty one,
         ' takes the failure path.
-        If objTosyoKekka.strKekka = "成功" And objTosyoKekka.strKekka = "成功" Then
+        If objTosyoKekka.strKekka = "成功" Then
             Me.Cursor = Cursors.Default
             MessageBox.Show("正常に処理が終了しました。", "図書不整合データ削除", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Else
