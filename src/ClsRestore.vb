@@ -190,7 +190,6 @@ Public Class ClsRestore
     ''' <remarks></remarks>
     Private Function CmdRestore(ByVal DBName As String) As Boolean
 
-        Dim sDatabaseName As SqlDataReader = Nothing
         Dim sSQLText As String
         Dim bLogFlg As Boolean = True
         Try
@@ -319,9 +318,6 @@ Public Class ClsRestore
                 ' directly.
                 Dim sRsr As String = "KILL " & dt.Rows(j).Item(0)
                 SqlCmd = New SqlCommand(sRsr, SqlCn)
-                With SqlCmd
-
-                End With
                 'オートコミットモードに切り替えてSQLを発行
                 sColSelectAdapter1 = New SqlDataAdapter
                 sColSelectAdapter1.SelectCommand = SqlCmd

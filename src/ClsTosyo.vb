@@ -30,8 +30,6 @@ Public Class ClsTosyo
         'テーブル一覧取得クエリ
         Dim sSelectSQL As String = ""
         Dim GabageSQL As String = ""
-        Dim TsvCnt As Int32 = 0
-        Dim KekkaCnt As Int32 = 0
 
         Cursor.Current = Cursors.WaitCursor
 
