@@ -206,7 +206,7 @@ Public Class FrmMain
     ''' <summary>
     ''' Column names here must match those added in DG_Init, or the lookup by name fails.
     ''' </summary>
-    Private Sub GD_Style()
+    Private Sub DG_Style()
 
         Dim intColumn As Integer = 0
         For Each objCol As DataGridViewColumn In DGKekka.Columns
@@ -251,12 +251,12 @@ Public Class FrmMain
                     Exit Sub
                 End If
 
-                Dim jj As New System.Diagnostics.ProcessStartInfo()
+                Dim objStartInfo As New System.Diagnostics.ProcessStartInfo()
 
-                jj.FileName = "notepad.exe"
-                jj.Arguments = strFilePath
+                objStartInfo.FileName = "notepad.exe"
+                objStartInfo.Arguments = strFilePath
 
-                System.Diagnostics.Process.Start(jj)
+                System.Diagnostics.Process.Start(objStartInfo)
 
             End If
         End If
@@ -305,10 +305,10 @@ Public Class FrmMain
 
     Private Sub DG_Display()
 
-        ' Binding regenerates the columns, so GD_Style must run after this line.
+        ' Binding regenerates the columns, so DG_Style must run after this line.
         DGKekka.DataSource = dataList
 
-        GD_Style()
+        DG_Style()
 
 
     End Sub
