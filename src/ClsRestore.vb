@@ -316,17 +316,17 @@ Public Class ClsRestore
 
                 ' spid is read from the server as a number, so it is placed into the KILL text
                 ' directly.
-                Dim sRsr As String = "KILL " & dt.Rows(j).Item(0)
-                SqlCmd = New SqlCommand(sRsr, SqlCn)
+                Dim sKillSQL As String = "KILL " & dt.Rows(j).Item(0)
+                SqlCmd = New SqlCommand(sKillSQL, SqlCn)
                 'オートコミットモードに切り替えてSQLを発行
                 sColSelectAdapter1 = New SqlDataAdapter
                 sColSelectAdapter1.SelectCommand = SqlCmd
 
 
                 'データテーブル作成
-                Dim SRdt As New DataTable
+                Dim dtKill As New DataTable
                 ' Fill only serves to run the KILL; the returned table is not used.
-                sColSelectAdapter1.Fill(SRdt)
+                sColSelectAdapter1.Fill(dtKill)
                 sColSelectAdapter1.Dispose()
             Next
 
@@ -474,15 +474,15 @@ Public Class ClsRestore
     ''' <remarks></remarks>
     Private Function SqlConnect_InfoMassage(ByVal sender As Object, ByVal e As Data.SqlClient.SqlInfoMessageEventArgs) As Boolean
 
-        Dim SQL As SqlConnection = sender
+        Dim SqlConnect As SqlConnection = sender
 
-        For Each ee As SqlError In e.Errors
+        For Each sqlErr As SqlError In e.Errors
 
             ' Messages of Class 10 or lower are informational. Anything higher is shown, logged
             ' and thrown.
-            If ee.Class > 10 Then
-                SQL.FireInfoMessageEventOnUserErrors = False
-                Dim ex As New ApplicationException(ee.ToString)
+            If sqlErr.Class > 10 Then
+                SqlConnect.FireInfoMessageEventOnUserErrors = False
+                Dim ex As New ApplicationException(sqlErr.ToString)
                 MessageBox.Show(ex.Message & "ClsRestore:SqlConnect_InfoMassage", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 ClsLog.WriteTraceLog("復元中に重大なエラーが発生しました。 ClsRestore:SqlConnect_InfoMassage", ex)
                 Throw ex
@@ -564,13 +564,13 @@ Public Class ClsRestore
         End If
 
     End Sub
-    Private Function server(ByVal str As String, ByVal _DBName As String) As Boolean
+    Private Function server(ByVal strInstanceName As String, ByVal _DBName As String) As Boolean
 
         Dim sConnFlg As Boolean = True
 
         Try
 
-            DBCon(str, _DBName)
+            DBCon(strInstanceName, _DBName)
             ' If several entries match, the last one read wins. If none match, ServerName keeps
             ' its earlier value.
             SqlCmd = New SqlCommand("Select *  from sysservers  where srvproduct='SQL Server'", SqlCn)
